@@ -173,6 +173,58 @@ Public Class CPDataGridView
     End Sub
 
     ''' <summary>
+    ''' Each displayed row that is not expanded gets a "+" button.
+    ''' </summary>
+    Private Sub drawExpandButton()
+        For i As Integer = 0 To RowCount - 1
+            If Rows(i).Displayed AndAlso Rows(i).Tag <> "expanded" Then
+                drawButton(i, plusString, ButtonExpandDefaultColor, ButtonExpandBorderDefaultColor)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Each expanded row gets a "-" button, and its node control copy is placed in the row's grown
+    ''' part, shown only while the row is displayed.
+    ''' </summary>
+    Private Sub drawCollapseButton(ByVal e As PaintEventArgs)
+        For i As Integer = 0 To RowCount - 1
+            If Rows(i).Tag = "expanded" Then
+                ctl = Rows(i).Cells(0).Tag
+                ctl.Visible = Rows(i).Displayed
+                If ctl.Visible Then
+                    drawButton(i, minString, ButtonExpandCollapsedColor, ButtonExpandBorderCollapsedColor)
+                    ctl.Location = New Point(rowRectangle.X + RowHeadersWidth, rowRectangle.Y + 22)
+                End If
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The button is a square centred in the first 22 pixels of the row's header. rowRectangle is
+    ''' left at the row.
+    ''' </summary>
+    Private Sub drawButton(ByVal rowIndex As Integer, ByVal text As String, ByVal fill As Brush, ByVal border As Pen)
+        rowRectangle = GetRowDisplayRectangle(rowIndex, False)
+        plusRectYPoint = rowRectangle.Y + (22 - plusRectHeight) \ 2
+        plusRect = New Rectangle(rowRectangle.X + (22 - plusRectWidth) \ 2, plusRectYPoint, plusRectWidth, plusRectHeight)
+        g.FillRectangle(fill, plusRect)
+        g.DrawRectangle(border, plusRect)
+        plusSize = g.MeasureString(text, plusFont)
+        g.DrawString(text, plusFont, plusBrush, plusRect.X + (plusRect.Width - plusSize.Width) / 2, plusRect.Y + (plusRect.Height - plusSize.Height) / 2)
+    End Sub
+
+    ''' <summary>
+    ''' Sets minRect to the button square of CurrentRow, in client coordinates.
+    ''' </summary>
+    Private Sub calculateMinusButtonPosition()
+        rowRectangle = GetRowDisplayRectangle(CurrentRow.Index, False)
+        minRectXPoint = rowRectangle.X + (22 - minRectWidth) \ 2
+        minRectYPoint = rowRectangle.Y + (22 - minRectHeight) \ 2
+        minRect = New Rectangle(minRectXPoint, minRectYPoint, minRectWidth, minRectHeight)
+    End Sub
+
+    ''' <summary>
     ''' The button position is recalculated before the hit test. The test uses the current mouse
     ''' position in client coordinates. A row with no Tag counts as collapsed.
     ''' </summary>
