@@ -422,7 +422,7 @@ Public Class CPDataGridView
     ''' Row Tags and heights are left as they are.
     ''' </summary>
     Public Overridable Sub ClearNodeControls()
-        For Each ctl As Control In Me.Controls
+        For Each ctl As Control In Me.Controls.Cast(Of Control).ToArray()
             Me.Controls.Remove(ctl)
         Next
 

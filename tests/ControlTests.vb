@@ -176,6 +176,25 @@ Public Class ControlTests
     End Sub
 
     <Fact>
+    Public Sub ClearSortAndRebindDropEveryCopy()
+        Dim drops As New List(Of Action(Of CPDataGridView)) From {
+            Sub(grid) grid.ClearNodeControls(),
+            Sub(grid) grid.Sort(grid.Columns(0), System.ComponentModel.ListSortDirection.Descending),
+            Sub(grid) grid.DataSource = TestForm.Table("n0", "n1")}
+        For Each drop In drops
+            Using form = ShownForm(True)
+                Expand(form.Grid, 0)
+                Expand(form.Grid, 2)
+                Assert.Equal({"detail0", "detail2"}, Copies(form.Grid))
+                drop(form.Grid)
+
+                Assert.Empty(Copies(form.Grid))
+                Assert.Equal(2, form.Grid.Controls.OfType(Of ScrollBar).Count())
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ExpandRowDoesNothingWhenNotExpandable()
         Using form = ShownForm(False)
             Expand(form.Grid, 1)
