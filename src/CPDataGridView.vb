@@ -268,6 +268,10 @@ Public Class CPDataGridView
     Public Overridable Sub AddNodeControl()
         ctl = New Control
         ctl = cloneControl(NodeControl)
+        If ctl Is Nothing Then
+            CurrentRow.Tag = "collapsed"
+            Exit Sub
+        End If
         ctl.Name = NodeControl.Name & CurrentRow.Index
         ctl.Visible = False
         Rows(CurrentRow.Index).Cells(0).Tag = ctl
@@ -290,6 +294,7 @@ Public Class CPDataGridView
                 Me.Controls.Remove(ctl)
 
                 RaiseEvent RowCollapsed()
+                ctl.Dispose()
 
                 ' Leaving the loop right after Remove stops the enumeration from continuing over a
                 ' collection that has just changed.
