@@ -266,7 +266,6 @@ Public Class CPDataGridView
     ''' height, for example 22 + 150 = 172.
     ''' </summary>
     Public Overridable Sub AddNodeControl()
-        ctl = New Control
         ctl = cloneControl(NodeControl)
         If ctl Is Nothing Then
             CurrentRow.Tag = "collapsed"
