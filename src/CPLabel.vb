@@ -22,7 +22,7 @@ Public Class CPLabel
         Using linePen As New Pen(Me.ForeColor, LineWidth)
             If Text <> "" Then
                 ' For text measured 15 pixels tall, the line is drawn at y = 14.
-                e.Graphics.DrawLine(linePen, stringSize.Width, stringSize.Height - 1, CSng(Me.Location.X + Me.Width), stringSize.Height - 1)
+                e.Graphics.DrawLine(linePen, stringSize.Width, stringSize.Height - 1, Me.Location.X + Me.Width, stringSize.Height - 1)
             Else
                 ' With no text, the line runs along the bottom edge.
                 e.Graphics.DrawLine(linePen, 0, Me.Height - 1, Me.Location.X + Me.Width, Me.Height - 1)
